@@ -12,8 +12,8 @@ Partial Public Class NumericOps
             ' product must fit.
             Dim product As Long
             If isUnsigned Then
-                Dim leftValue As ULong = left.AsUInt64()
-                Dim rightValue As ULong = right.AsUInt64()
+                Dim leftValue As ULong = left.ToUInt64()
+                Dim rightValue As ULong = right.ToUInt64()
                 Dim unsignedProduct As ULong
                 If Not checkOverflow Then
                     ' On this path the product wraps modulo 2^64. The helper is used because a
@@ -30,8 +30,8 @@ Partial Public Class NumericOps
                 ' &HFFFFFFFFFFFFFFFF is stored as -1.
                 product = BitConverter.ToInt64(BitConverter.GetBytes(unsignedProduct), 0)
             Else
-                Dim leftValue As Long = left.AsLong()
-                Dim rightValue As Long = right.AsLong()
+                Dim leftValue As Long = left.ToInt64()
+                Dim rightValue As Long = right.ToInt64()
                 If Not checkOverflow Then
                     ' Two's-complement multiplication yields the same low 64 bits whether operands
                     ' are read as signed or unsigned. The signed operands are therefore
@@ -90,7 +90,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to character.
         '''</summary>
-        Public Overrides Function AsChar() As Char
+        Public Overrides Function ToChar() As Char
             ' Fix truncates toward zero before narrowing, because CUShort alone rounds to the
             ' nearest even integer. Example: 2.7 becomes 2 rather than 3, and -0.7 becomes 0
             ' rather than raising. A truncated value outside 0 to 65535 raises OverflowException
@@ -104,15 +104,15 @@ Partial Public Class NumericOps
         Public Shared Function SubtractSingle(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
             ' When isUnsigned is set, each operand is passed through AsUnsigned before being read
             ' as Single; otherwise it is read as it stands.
-            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).AsSingle()
-            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).AsSingle()
+            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).ToSingle()
+            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).ToSingle()
             Return New SingleBox(leftValue - rightValue)
         End Function
 
         '''<summary>
         '''Returns the platform specific implementation for the System.IntPtr type.
         '''</summary>
-        Public Overrides Function AsNativeInt() As IntPtr
+        Public Overrides Function ToNativeInt() As IntPtr
             Dim result As Long
             ' The pointer width decides the range: in a 4-byte process the truncated value must
             ' fit in Integer, otherwise in Long.
@@ -127,7 +127,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Double.
         '''</summary>
-        Public Overrides Function AsDouble() As Double
+        Public Overrides Function ToDouble() As Double
             ' Widening from Single to Double is exact, so no value changes here.
             Return _singleValue
         End Function
@@ -136,7 +136,7 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             ' Convert.ToSingle accepts any IConvertible value, so boxed integers and numeric
             ' strings are converted rather than rejected. The result is rounded to Single
             ' precision.
@@ -146,7 +146,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int64.
         '''</summary>
-        Public Overrides Function AsLong() As Long
+        Public Overrides Function ToInt64() As Long
             ' Same truncation as the other integer conversions: -3.9 gives -3, and the truncated
             ' value must fit in Long.
             Return CLng(Fix(_singleValue))
@@ -155,7 +155,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the platform specific implementation for the System.UIntPtr type.
         '''</summary>
-        Public Overrides Function AsNativeUInt() As UIntPtr
+        Public Overrides Function ToNativeUInt() As UIntPtr
             Dim result As ULong
             ' A 4-byte process limits the truncated value to the UInteger range, an 8-byte process
             ' to the ULong range.
@@ -170,7 +170,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Byte.
         '''</summary>
-        Public Overrides Function AsByte() As Byte
+        Public Overrides Function ToByte() As Byte
             ' The fraction is dropped first, so 255.9 gives 255, while 256 or -1 raise
             ' OverflowException under the default checking.
             Return CByte(Fix(_singleValue))
@@ -179,7 +179,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the Single value of the current instance.
         '''</summary>
-        Public Overrides Function AsSingle() As Single
+        Public Overrides Function ToSingle() As Single
             Return _singleValue
         End Function
 
@@ -187,8 +187,8 @@ Partial Public Class NumericOps
         '''Type-specific implementation of MUL for two values of the underlying type.
         '''</summary>
         Public Shared Function MultiplySingle(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).AsSingle()
-            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).AsSingle()
+            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).ToSingle()
+            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).ToSingle()
             Return New SingleBox(leftValue * rightValue)
         End Function
 
@@ -197,8 +197,8 @@ Partial Public Class NumericOps
         '''16 when the first is greater, 32 otherwise.
         '''</summary>
         Public Shared Function CompareSingle(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).AsSingle()
-            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).AsSingle()
+            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).ToSingle()
+            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).ToSingle()
             Dim result As Integer
             ' Equality is tested first, and the next branch uses Not (>) rather than <. A NaN
             ' operand, for which every comparison is False, therefore falls through to 32 along
@@ -216,14 +216,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to SByte.
         '''</summary>
-        Public Overrides Function AsSByte() As SByte
+        Public Overrides Function ToSByte() As SByte
             Return CSByte(Fix(_singleValue))
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
-        Public Overrides Function AsInt16() As Short
+        Public Overrides Function ToInt16() As Short
             Dim value As Single = _singleValue
             Return CShort(Fix(value))
         End Function
@@ -231,7 +231,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt64.
         '''</summary>
-        Public Overrides Function AsUInt64() As ULong
+        Public Overrides Function ToUInt64() As ULong
             Dim value As Single = _singleValue
             ' Values above -1 and below 0 truncate to 0 and convert. -1 and below do not fit in
             ' ULong and raise under the default checking.
@@ -241,7 +241,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the System.TypeCode of this type's underlying type.
         '''</summary>
-        Public Overrides Function ReadTypeCode() As TypeCode
+        Public Overrides Function GetTypeCode() As TypeCode
             Return TypeCode.Single
         End Function
 
@@ -251,7 +251,7 @@ Partial Public Class NumericOps
         Public Shared Function NegateSingle(ByVal operand As IOperand) As IOperand
             ' The operand is read without AsUnsigned. Negating 0 yields -0, which still compares
             ' equal to 0 in CompareSingle.
-            Dim value As Single = operand.AsSingle()
+            Dim value As Single = operand.ToSingle()
             Return New SingleBox(-value)
         End Function
 
@@ -259,8 +259,8 @@ Partial Public Class NumericOps
         '''Type-specific implementation of ADD for two values of the underlying type.
         '''</summary>
         Public Shared Function AddSingle(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).AsSingle()
-            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).AsSingle()
+            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).ToSingle()
+            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).ToSingle()
             ' Single arithmetic raises no exception: an overflowing sum becomes infinity. The
             ' result is rounded to Single precision, so 16777216 + 1 stays 16777216.
             Return New SingleBox(leftValue + rightValue)
@@ -269,7 +269,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt32.
         '''</summary>
-        Public Overrides Function AsUInt32() As UInteger
+        Public Overrides Function ToUInt32() As UInteger
             Return CUInt(Fix(_singleValue))
         End Function
 
@@ -283,7 +283,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Boolean.
         '''</summary>
-        Public Overrides Function AsBoolean() As Boolean
+        Public Overrides Function HasValue() As Boolean
             ' Convert.ToBoolean is True for any nonzero value; both 0 and -0 give False.
             Return Convert.ToBoolean(_singleValue)
         End Function
@@ -291,7 +291,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             Return CInt(Fix(_singleValue))
         End Function
 
@@ -299,14 +299,14 @@ Partial Public Class NumericOps
         '''Type-specific implementation of DIV for two values of the underlying type.
         '''</summary>
         Public Shared Function DivideSingle(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).AsSingle()
+            Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).ToSingle()
             Dim rightOperand As IOperand
             If Not isUnsigned Then
                 rightOperand = right
             Else
                 rightOperand = right.AsUnsigned()
             End If
-            Dim rightValue As Single = rightOperand.AsSingle()
+            Dim rightValue As Single = rightOperand.ToSingle()
             ' A zero divisor raises no exception: 1 / 0 gives positive infinity, -1 / 0 negative
             ' infinity, and 0 / 0 gives NaN.
             Return New SingleBox(leftValue / rightValue)
@@ -315,14 +315,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt16.
         '''</summary>
-        Public Overrides Function AsUInt16() As UShort
+        Public Overrides Function ToUInt16() As UShort
             Return CUShort(Fix(_singleValue))
         End Function
 
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Dim value As Single = _singleValue
             Return value
         End Function
@@ -330,7 +330,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Dim value As Single = _singleValue
             Return New SingleBox(value)
         End Function
@@ -351,14 +351,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Boolean.
         '''</summary>
-        Public Overrides Function AsBoolean() As Boolean
+        Public Overrides Function HasValue() As Boolean
             Return Convert.ToBoolean(_doubleValue)
         End Function
 
         '''<summary>
         '''Returns the platform specific implementation for the System.UIntPtr type.
         '''</summary>
-        Public Overrides Function AsNativeUInt() As UIntPtr
+        Public Overrides Function ToNativeUInt() As UIntPtr
             Dim result As ULong
             If IntPtr.Size = 4 Then
                 result = CUInt(Fix(_doubleValue))
@@ -372,15 +372,15 @@ Partial Public Class NumericOps
         '''Type-specific implementation of ADD for two values of the underlying type.
         '''</summary>
         Public Shared Function AddDouble(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).AsDouble()
-            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).AsDouble()
+            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).ToDouble()
+            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).ToDouble()
             Return New DoubleBox(leftValue + rightValue)
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             Dim value As Double = _doubleValue
             Return CInt(Fix(value))
         End Function
@@ -388,14 +388,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the System.TypeCode of this type's underlying type.
         '''</summary>
-        Public Overrides Function ReadTypeCode() As TypeCode
+        Public Overrides Function GetTypeCode() As TypeCode
             Return TypeCode.Double
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Single.
         '''</summary>
-        Public Overrides Function AsSingle() As Single
+        Public Overrides Function ToSingle() As Single
             ' Narrowing to Single rounds to the nearest representable value and raises no error.
             ' Magnitudes beyond Single.MaxValue become infinity.
             Return CSng(_doubleValue)
@@ -405,8 +405,8 @@ Partial Public Class NumericOps
         '''Type-specific implementation of MUL for two values of the underlying type.
         '''</summary>
         Public Shared Function MultiplyDouble(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).AsDouble()
-            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).AsDouble()
+            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).ToDouble()
+            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).ToDouble()
             Return New DoubleBox(leftValue * rightValue)
         End Function
 
@@ -415,8 +415,8 @@ Partial Public Class NumericOps
         '''16 when the first is greater, 32 otherwise.
         '''</summary>
         Public Shared Function CompareDouble(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).AsDouble()
-            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).AsDouble()
+            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).ToDouble()
+            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).ToDouble()
             Dim result As Integer
             ' Same order as CompareSingle. Equal gives 1, greater gives 16, and both less-than and
             ' any NaN operand give 32.
@@ -433,14 +433,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Double.
         '''</summary>
-        Public Overrides Function AsDouble() As Double
+        Public Overrides Function ToDouble() As Double
             Return _doubleValue
         End Function
 
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Dim value As Double = _doubleValue
             Return New DoubleBox(value)
         End Function
@@ -455,14 +455,14 @@ Partial Public Class NumericOps
             Else
                 leftOperand = left.AsUnsigned()
             End If
-            Dim leftValue As Double = leftOperand.AsDouble()
+            Dim leftValue As Double = leftOperand.ToDouble()
             Dim rightOperand As IOperand
             If Not isUnsigned Then
                 rightOperand = right
             Else
                 rightOperand = right.AsUnsigned()
             End If
-            Dim rightValue As Double = rightOperand.AsDouble()
+            Dim rightValue As Double = rightOperand.ToDouble()
             ' As in DivideSingle, a zero divisor yields infinity or NaN rather than an exception.
             Return New DoubleBox(leftValue / rightValue)
         End Function
@@ -471,15 +471,15 @@ Partial Public Class NumericOps
         '''Type-specific implementation of SUB for two values of the underlying type.
         '''</summary>
         Public Shared Function SubtractDouble(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).AsDouble()
-            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).AsDouble()
+            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).ToDouble()
+            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).ToDouble()
             Return New DoubleBox(leftValue - rightValue)
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int64.
         '''</summary>
-        Public Overrides Function AsLong() As Long
+        Public Overrides Function ToInt64() As Long
             Dim value As Double = _doubleValue
             Return CLng(Fix(value))
         End Function
@@ -487,21 +487,21 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Return _doubleValue
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to UInt32.
         '''</summary>
-        Public Overrides Function AsUInt32() As UInteger
+        Public Overrides Function ToUInt32() As UInteger
             Return CUInt(Fix(_doubleValue))
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to character.
         '''</summary>
-        Public Overrides Function AsChar() As Char
+        Public Overrides Function ToChar() As Char
             Dim value As Double = _doubleValue
             Return ChrW(CUShort(Fix(value)))
         End Function
@@ -509,14 +509,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Byte.
         '''</summary>
-        Public Overrides Function AsByte() As Byte
+        Public Overrides Function ToByte() As Byte
             Return CByte(Fix(_doubleValue))
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
-        Public Overrides Function AsInt16() As Short
+        Public Overrides Function ToInt16() As Short
             Dim value As Double = _doubleValue
             Return CShort(Fix(value))
         End Function
@@ -524,7 +524,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the platform specific implementation for the System.IntPtr type.
         '''</summary>
-        Public Overrides Function AsNativeInt() As IntPtr
+        Public Overrides Function ToNativeInt() As IntPtr
             Dim result As Long
             If IntPtr.Size <> 4 Then
                 result = CLng(Fix(_doubleValue))
@@ -537,7 +537,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to SByte.
         '''</summary>
-        Public Overrides Function AsSByte() As SByte
+        Public Overrides Function ToSByte() As SByte
             Dim value As Double = _doubleValue
             Return CSByte(Fix(value))
         End Function
@@ -545,14 +545,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt16.
         '''</summary>
-        Public Overrides Function AsUInt16() As UShort
+        Public Overrides Function ToUInt16() As UShort
             Return CUShort(Fix(_doubleValue))
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to UInt64.
         '''</summary>
-        Public Overrides Function AsUInt64() As ULong
+        Public Overrides Function ToUInt64() As ULong
             Dim value As Double = _doubleValue
             Return CULng(Fix(value))
         End Function
@@ -561,7 +561,7 @@ Partial Public Class NumericOps
         '''Type-specific implementation of NEG for the underlying type.
         '''</summary>
         Public Shared Function NegateDouble(ByVal operand As IOperand) As IOperand
-            Dim value As Double = operand.AsDouble()
+            Dim value As Double = operand.ToDouble()
             Return New DoubleBox(-value)
         End Function
 
@@ -569,11 +569,15 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             ' DirectCast unboxes only a boxed Double. A boxed Single, Integer or String raises
             ' InvalidCastException, unlike SingleBox.SetFromObject, which converts through
             ' Convert.ToSingle.
             _doubleValue = DirectCast(value, Double)
+        End Sub
+
+        Public Sub New(ByVal value As Double)
+            _doubleValue = value
         End Sub
     End Class
 
@@ -595,7 +599,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Return _stringValue
         End Function
 
@@ -610,7 +614,7 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             Dim text As String
             If value Is Nothing Then
                 ' Nothing is kept as Nothing rather than passed to Convert.ToString, which would
@@ -625,14 +629,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the System.TypeCode of this type's underlying type.
         '''</summary>
-        Public Overrides Function ReadTypeCode() As TypeCode
+        Public Overrides Function GetTypeCode() As TypeCode
             Return TypeCode.Object
         End Function
 
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Dim text As String = _stringValue
             Return New StringBox(text)
         End Function
@@ -640,12 +644,16 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns whether the current instance holds a string.
         '''</summary>
-        Public Overrides Function AsBoolean() As Boolean
+        Public Overrides Function HasValue() As Boolean
             Dim text As String = _stringValue
             ' True for any string that is not Nothing, whatever its content; only Nothing gives
             ' False.
             Return text IsNot Nothing
         End Function
+
+        Public Sub New(ByVal value As String)
+            _stringValue = value
+        End Sub
     End Class
 
     Partial Private NotInheritable Class Int16Box
@@ -659,7 +667,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Dim value As Short = _shortValue
             Return New Int16Box(value)
         End Function
@@ -667,14 +675,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
-        Public Overrides Function AsInt16() As Short
+        Public Overrides Function ToInt16() As Short
             Return _shortValue
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Byte.
         '''</summary>
-        Public Overrides Function AsByte() As Byte
+        Public Overrides Function ToByte() As Byte
             ' Keeps the low 8 bits. The mask limits the value to 0 to 255, so CByte cannot
             ' overflow. Example: -1 gives 255.
             Return CByte(_shortValue And &HFF)
@@ -683,14 +691,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             Return _shortValue
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to UInt16.
         '''</summary>
-        Public Overrides Function AsUInt16() As UShort
+        Public Overrides Function ToUInt16() As UShort
             Dim value As Short = _shortValue
             ' The Short is sign-extended to Integer and then masked, so -1 gives 65535 instead of
             ' raising.
@@ -700,7 +708,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Return _shortValue
         End Function
 
@@ -708,14 +716,14 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             _shortValue = Convert.ToInt16(value)
         End Sub
 
         '''<summary>
         '''Explicit conversion method from type to UInt32.
         '''</summary>
-        Public Overrides Function AsUInt32() As UInteger
+        Public Overrides Function ToUInt32() As UInteger
             ' Masking with a Long keeps the two's-complement bits: -1 gives 4294967295.
             Return CUInt(_shortValue And &HFFFFFFFFL)
         End Function
@@ -723,7 +731,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to SByte.
         '''</summary>
-        Public Overrides Function AsSByte() As SByte
+        Public Overrides Function ToSByte() As SByte
             ' Shifting the low byte to the top of an Integer and arithmetically back down
             ' sign-extends bit 7. That yields -128 to 127, so CSByte cannot overflow. Example: 200
             ' gives -56, and &H1234 gives 52.
@@ -735,9 +743,13 @@ Partial Public Class NumericOps
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
             ' Goes through AsInt32, so the Int32Value holds the sign-extended value.
-            Dim value As Integer = AsInt32()
+            Dim value As Integer = ToInt32()
             Return New Int32Value(value)
         End Function
+
+        Public Sub New(ByVal value As Short)
+            _shortValue = value
+        End Sub
     End Class
 
     Partial Private NotInheritable Class UInt16Box
@@ -751,7 +763,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Byte.
         '''</summary>
-        Public Overrides Function AsByte() As Byte
+        Public Overrides Function ToByte() As Byte
             Dim value As UShort = _ushortValue
             ' Keeps the low 8 bits: 300 gives 44.
             Return CByte(value And &HFF)
@@ -761,14 +773,14 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = AsInt32()
+            Dim value As Integer = ToInt32()
             Return New Int32Value(value)
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to UInt16.
         '''</summary>
-        Public Overrides Function AsUInt16() As UShort
+        Public Overrides Function ToUInt16() As UShort
             Return _ushortValue
         End Function
 
@@ -776,7 +788,7 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             Dim converted As UShort = Convert.ToUInt16(value)
             _ushortValue = converted
         End Sub
@@ -784,7 +796,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             ' Zero-extended, so values 32768 to 65535 stay positive, unlike in AsInt16.
             Return _ushortValue
         End Function
@@ -792,7 +804,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to SByte.
         '''</summary>
-        Public Overrides Function AsSByte() As SByte
+        Public Overrides Function ToSByte() As SByte
             Dim value As UShort = _ushortValue
             ' Same byte sign-extension as Int16Box.AsSByte: 255 gives -1, and 384 gives -128.
             Return CSByte((CInt(value) << 24) >> 24)
@@ -801,7 +813,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Dim value As UShort = _ushortValue
             Return value
         End Function
@@ -809,7 +821,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
-        Public Overrides Function AsInt16() As Short
+        Public Overrides Function ToInt16() As Short
             Dim value As UShort = _ushortValue
             ' Reinterprets the 16 bits as signed: 65535 gives -1, and 32768 gives -32768.
             Return CShort((CInt(value) << 16) >> 16)
@@ -818,16 +830,20 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt32.
         '''</summary>
-        Public Overrides Function AsUInt32() As UInteger
+        Public Overrides Function ToUInt32() As UInteger
             Return _ushortValue
         End Function
 
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Return New UInt16Box(_ushortValue)
         End Function
+
+        Public Sub New(ByVal value As UShort)
+            _ushortValue = value
+        End Sub
     End Class
 
     Partial Private NotInheritable Class BoolBox
@@ -841,7 +857,7 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             ' Convert.ToBoolean treats nonzero numbers as True and accepts the strings True and
             ' False in any letter case. Other strings raise FormatException.
             _boolValue = Convert.ToBoolean(value)
@@ -850,14 +866,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Return New BoolBox(_boolValue)
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             ' True maps to 1, not to the -1 that CInt(True) gives in Visual Basic. ToIntBox relies
             ' on this.
             If Not _boolValue Then
@@ -869,7 +885,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Dim value As Boolean = _boolValue
             Return value
         End Function
@@ -878,8 +894,12 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Return New Int32Value(AsInt32())
+            Return New Int32Value(ToInt32())
         End Function
+
+        Public Sub New(ByVal value As Boolean)
+            _boolValue = value
+        End Sub
     End Class
 
     ''' <summary>
@@ -893,7 +913,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt32.
         '''</summary>
-        Public Overrides Function AsUInt32() As UInteger
+        Public Overrides Function ToUInt32() As UInteger
             ' AscW returns the UTF-16 code unit, 0 to 65535, so this is a zero extension.
             Return CUInt(AscW(_charValue))
         End Function
@@ -901,14 +921,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt16.
         '''</summary>
-        Public Overrides Function AsUInt16() As UShort
+        Public Overrides Function ToUInt16() As UShort
             Return CUShort(AscW(_charValue))
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to SByte.
         '''</summary>
-        Public Overrides Function AsSByte() As SByte
+        Public Overrides Function ToSByte() As SByte
             ' Keeps the low byte as signed: U+00FF gives -1, and U+0141 gives 65.
             Return CSByte((AscW(_charValue) << 24) >> 24)
         End Function
@@ -916,14 +936,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Byte.
         '''</summary>
-        Public Overrides Function AsByte() As Byte
+        Public Overrides Function ToByte() As Byte
             Return CByte(AscW(_charValue) And &HFF)
         End Function
 
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Dim value As Char = _charValue
             Return value
         End Function
@@ -932,14 +952,14 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = AsInt32()
+            Dim value As Integer = ToInt32()
             Return New Int32Value(value)
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
-        Public Overrides Function AsInt16() As Short
+        Public Overrides Function ToInt16() As Short
             Dim value As Char = _charValue
             ' Reinterprets the code unit as signed 16 bits: U+FFFF gives -1, and U+8000 gives
             ' -32768.
@@ -950,7 +970,7 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             ' Convert.ToChar accepts a Char, a one-character string or an integer from 0 to 65535.
             ' Longer strings and out-of-range numbers raise.
             Dim converted As Char = Convert.ToChar(value)
@@ -960,14 +980,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             Return AscW(_charValue)
         End Function
 
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Dim value As Char = _charValue
             Return New CharBox(value)
         End Function
@@ -988,7 +1008,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
-        Public Overrides Function CopyValue() As IOperand
+        Public Overrides Function Clone() As IOperand
             Return New ByteBox(_byteValue)
         End Function
 
@@ -1002,14 +1022,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             Return _byteValue
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to SByte.
         '''</summary>
-        Public Overrides Function AsSByte() As SByte
+        Public Overrides Function ToSByte() As SByte
             Dim value As Byte = _byteValue
             ' Reinterprets the byte as signed: 255 gives -1, 128 gives -128, and 127 stays 127.
             Return CSByte((CInt(value) << 24) >> 24)
@@ -1018,14 +1038,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt32.
         '''</summary>
-        Public Overrides Function AsUInt32() As UInteger
+        Public Overrides Function ToUInt32() As UInteger
             Return _byteValue
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Byte.
         '''</summary>
-        Public Overrides Function AsByte() As Byte
+        Public Overrides Function ToByte() As Byte
             Return _byteValue
         End Function
 
@@ -1033,14 +1053,14 @@ Partial Public Class NumericOps
         '''Sets the value of this type-specific representation to that of the object in a
         '''generic type.
         '''</summary>
-        Public Overrides Sub SetFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             _byteValue = Convert.ToByte(value)
         End Sub
 
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Dim value As Byte = _byteValue
             Return value
         End Function
@@ -1048,7 +1068,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
-        Public Overrides Function AsInt16() As Short
+        Public Overrides Function ToInt16() As Short
             Return _byteValue
         End Function
 
@@ -1056,14 +1076,14 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = AsInt32()
+            Dim value As Integer = ToInt32()
             Return New Int32Value(value)
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to UInt16.
         '''</summary>
-        Public Overrides Function AsUInt16() As UShort
+        Public Overrides Function ToUInt16() As UShort
             Return _byteValue
         End Function
 
@@ -1082,7 +1102,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt32.
         '''</summary>
-        Public Overrides Function AsUInt32() As UInteger
+        Public Overrides Function ToUInt32() As UInteger
             ' Masking with a Long keeps the two's-complement bits: -1 gives 4294967295, and -128
             ' gives 4294967168.
             Return CUInt(_sbyteValue And &HFFFFFFFFL)
@@ -1091,7 +1111,7 @@ Partial Public Class NumericOps
         '''<summary>
         '''Explicit conversion method from type to UInt16.
         '''</summary>
-        Public Overrides Function AsUInt16() As UShort
+        Public Overrides Function ToUInt16() As UShort
             ' Sign-extends to Integer and then masks, so -1 gives 65535 and -128 gives 65408.
             Return CUShort(_sbyteValue And &HFFFF)
         End Function
@@ -1099,14 +1119,14 @@ Partial Public Class NumericOps
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
-        Public Overrides Function AsObject() As Object
+        Public Overrides Function GetValue() As Object
             Return _sbyteValue
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int32.
         '''</summary>
-        Public Overrides Function AsInt32() As Integer
+        Public Overrides Function ToInt32() As Integer
             ' Widening sign-extends, so ToIntBox keeps -128 as -128.
             Return _sbyteValue
         End Function
@@ -1115,7 +1135,7 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = AsInt32()
+            Dim value As Integer = ToInt32()
             Return New Int32Value(value)
         End Function
     End Class

@@ -31,6 +31,10 @@ Partial Public Class NumericOps
         Public Overrides Function ToSByte() As SByte
             Return CType(_sbyteValue, SByte)
         End Function
+
+        Public Sub New(value As SByte)
+            _sbyteValue = value
+        End Sub
     End Class
 
     Partial Private NotInheritable Class UInt32Box
@@ -63,7 +67,7 @@ Partial Public Class NumericOps
             Return CType(_uint32Value, SByte)
         End Function
 
-        Public Overrides Function ToInt323() As Int32
+        Public Overrides Function ToInt32() As Int32
             Return CType(_uint32Value, Int32)
         End Function
 
@@ -74,20 +78,24 @@ Partial Public Class NumericOps
         ''' <summary>
         ''' The wrapper is the signed 32-bit kind, so the value goes through ToInt323 first.
         ''' </summary>
-        Public Overrides Function ToWrapper() As IConvertibleValue
-            Return New Int32Value(Me.ToInt323())
+        Public Overrides Function ToIntBox() As IConvertibleValue
+            Return New Int32Value(Me.ToInt32())
         End Function
 
-        Public Overrides Function GetNativeType() As Type
+        Public Overrides Function GetValueType() As Type
             Return GetType(UInt32)
         End Function
 
         ''' <summary>
         ''' The value is boxed as UInt32, matching GetNativeType, not the signed wrapper form.
         ''' </summary>
-        Public Overrides Function BoxValue() As Object
+        Public Overrides Function GetValue() As Object
             Return _uint32Value
         End Function
+
+        Public Sub New(value As UInt32)
+            _uint32Value = value
+        End Sub
     End Class
 
     Private NotInheritable Class UInt64Box
@@ -127,11 +135,11 @@ Partial Public Class NumericOps
             Return _uint64Value
         End Function
 
-        Public Overrides Function ToInt644() As Int64
+        Public Overrides Function ToInt64() As Int64
             Return CType(_uint64Value, Int64)
         End Function
 
-        Public Overrides Function ToInt324() As Int32
+        Public Overrides Function ToInt32() As Int32
             Return CType(_uint64Value, Int32)
         End Function
 
@@ -142,18 +150,18 @@ Partial Public Class NumericOps
         ''' <summary>
         ''' The wrapper is the signed 64-bit kind, so the value goes through ToInt644 first.
         ''' </summary>
-        Public Overrides Function ToInt64Wrapper() As IConvertibleValue
-            Return New Int64Value(Me.ToInt644())
+        Public Overrides Function ToIntBox() As IConvertibleValue
+            Return New Int64Value(Me.ToInt64())
         End Function
 
-        Public Overrides Function GetNativeType() As Type
+        Public Overrides Function GetValueType() As Type
             Return GetType(UInt64)
         End Function
 
         ''' <summary>
         ''' The value is boxed as UInt64, matching GetNativeType.
         ''' </summary>
-        Public Overrides Function BoxValue() As Object
+        Public Overrides Function GetValue() As Object
             Return _uint64Value
         End Function
     End Class
@@ -205,6 +213,10 @@ Partial Public Class NumericOps
         Public Overrides Function Clone() As IOperand
             Return New ObjectBox(_value)
         End Function
+
+        Public Sub New(value As Object)
+            _value = value
+        End Sub
     End Class
 
     Partial Private NotInheritable Class PointerBox
@@ -261,7 +273,7 @@ Partial Public Class NumericOps
             Return _inner.ToInt16()
         End Function
 
-        Public Overrides Function ToInt325() As Int32
+        Public Overrides Function ToInt32() As Int32
             Return _inner.ToInt32()
         End Function
 
@@ -281,7 +293,7 @@ Partial Public Class NumericOps
             Return _inner.ToDouble()
         End Function
 
-        Public Overrides Function ToInt645() As Int64
+        Public Overrides Function ToInt64() As Int64
             Return _inner.ToInt64()
         End Function
 
@@ -309,8 +321,8 @@ Partial Public Class NumericOps
         ''' <summary>
         ''' Conversion works on the resolved integer address, not on the boxed Pointer object.
         ''' </summary>
-        Public Overrides Function ChangeType(targetType As Type, flag As Boolean) As Object
-            Return _inner.ChangeType(targetType, flag)
+        Public Overrides Function ConvertTo(targetType As Type, flag As Boolean) As Object
+            Return _inner.ConvertTo(targetType, flag)
         End Function
 
         Public Overrides Function GetValue() As Object
@@ -542,6 +554,11 @@ Partial Public Class NumericOps
             _inner = ResolveIntPtr(value)
         End Sub
 
+        Public Sub New(value As Object, valueType As Type)
+            _valueType = valueType
+            SetValue(value)
+        End Sub
+
     End Class
 
     Partial Private NotInheritable Class ObjectFieldCopier
@@ -555,6 +572,10 @@ Partial Public Class NumericOps
                 Throw New ArgumentException
             End If
             _innerValue = value
+        End Sub
+
+        Public Sub New(value As Object)
+            SetValue(value)
         End Sub
     End Class
 

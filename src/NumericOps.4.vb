@@ -123,6 +123,10 @@ Partial Public Class NumericOps
             _innerNode.SetField(field, value)
         End Sub
 
+        Public Sub New(innerNode As IOperand)
+            _innerNode = innerNode
+        End Sub
+
     End Class
 
     ''' <summary>
@@ -159,8 +163,8 @@ Partial Public Class NumericOps
             Return result
         End Function
 
-        Public Overrides Function GetSByte() As SByte
-            Dim result As SByte = _guardedNode.GetSByte()
+        Public Overrides Function ToSByte() As SByte
+            Dim result As SByte = _guardedNode.ToSByte()
             Thread.MemoryBarrier()
             Return result
         End Function
@@ -169,8 +173,8 @@ Partial Public Class NumericOps
             Return _guardedNode.GetTypeCode()
         End Function
 
-        Public Overrides Function GetUInt16() As UInt16
-            Dim result As UInt16 = _guardedNode.GetUInt16()
+        Public Overrides Function ToUInt16() As UInt16
+            Dim result As UInt16 = _guardedNode.ToUInt16()
             Thread.MemoryBarrier()
             Return result
         End Function
@@ -179,14 +183,14 @@ Partial Public Class NumericOps
             Return _guardedNode.IsValid()
         End Function
 
-        Public Overrides Function GetDouble() As Double
-            Dim result As Double = _guardedNode.GetDouble()
+        Public Overrides Function ToDouble() As Double
+            Dim result As Double = _guardedNode.ToDouble()
             Thread.MemoryBarrier()
             Return result
         End Function
 
-        Public Overrides Function GetInt16() As Int16
-            Dim result As Int16 = _guardedNode.GetInt16()
+        Public Overrides Function ToInt16() As Int16
+            Dim result As Int16 = _guardedNode.ToInt16()
             Thread.MemoryBarrier()
             Return result
         End Function
@@ -195,24 +199,24 @@ Partial Public Class NumericOps
         ''' Returns the wrapper itself, so callers keep the barrier instead of reaching the guarded
         ''' node.
         ''' </summary>
-        Public Overrides Function AsNode() As IConvertibleValue
+        Public Overrides Function ToIntBox() As IConvertibleValue
             Return Me
         End Function
 
-        Public Overrides Function GetUInt32() As UInt32
-            Dim result As UInt32 = _guardedNode.GetUInt32()
+        Public Overrides Function ToUInt32() As UInt32
+            Dim result As UInt32 = _guardedNode.ToUInt32()
             Thread.MemoryBarrier()
             Return result
         End Function
 
-        Public Overrides Function GetByte() As Byte
-            Dim result As Byte = _guardedNode.GetByte()
+        Public Overrides Function ToByte() As Byte
+            Dim result As Byte = _guardedNode.ToByte()
             Thread.MemoryBarrier()
             Return result
         End Function
 
-        Public Overrides Function GetSingle() As Single
-            Dim result As Single = _guardedNode.GetSingle()
+        Public Overrides Function ToSingle() As Single
+            Dim result As Single = _guardedNode.ToSingle()
             Thread.MemoryBarrier()
             Return result
         End Function
@@ -221,20 +225,20 @@ Partial Public Class NumericOps
             Return _guardedNode.GetValueType()
         End Function
 
-        Public Overrides Function GetInt64() As Int64
-            Dim result As Int64 = _guardedNode.GetInt64()
+        Public Overrides Function ToInt64() As Int64
+            Dim result As Int64 = _guardedNode.ToInt64()
             Thread.MemoryBarrier()
             Return result
         End Function
 
-        Public Overrides Function GetInt32() As Integer
-            Dim result As Integer = _guardedNode.GetInt32()
+        Public Overrides Function ToInt32() As Integer
+            Dim result As Integer = _guardedNode.ToInt32()
             Thread.MemoryBarrier()
             Return result
         End Function
 
-        Public Overrides Function GetUInt64() As UInt64
-            Dim result As UInt64 = _guardedNode.GetUInt64()
+        Public Overrides Function ToUInt64() As UInt64
+            Dim result As UInt64 = _guardedNode.ToUInt64()
             Thread.MemoryBarrier()
             Return result
         End Function
@@ -242,6 +246,10 @@ Partial Public Class NumericOps
         Public Overrides Sub SetField(field As Reflection.FieldInfo, value As Object)
             Thread.MemoryBarrier()
             _guardedNode.SetField(field, value)
+        End Sub
+
+        Public Sub New(guardedNode As IOperand)
+            _guardedNode = guardedNode
         End Sub
 
     End Class
@@ -282,6 +290,11 @@ Partial Public Class NumericOps
             Return _second.GetValueType()
         End Function
 
+        Public Sub New(second As IOperand, first As IOperand)
+            _second = second
+            _first = first
+        End Sub
+
     End Class
 
     Partial Private NotInheritable Class FieldAccessNode
@@ -319,6 +332,11 @@ Partial Public Class NumericOps
         Public Overrides Function GetValueType() As Type
             Return _fieldInfo.FieldType
         End Function
+
+        Public Sub New(fieldInfo As Reflection.FieldInfo, node As IOperand)
+            _fieldInfo = fieldInfo
+            _node = node
+        End Sub
 
     End Class
 
@@ -391,6 +409,11 @@ Partial Public Class NumericOps
             End If
         End Sub
 
+        Public Sub New(array As Array, index As Integer)
+            _array = array
+            _index = index
+        End Sub
+
     End Class
 
     Partial Private NotInheritable Class MethodBaseNode
@@ -422,6 +445,10 @@ Partial Public Class NumericOps
             Return New MethodBaseNode(_method)
         End Function
 
+        Public Sub New(method As Reflection.MethodBase)
+            _method = method
+        End Sub
+
     End Class
 
     ''' <summary>
@@ -444,8 +471,8 @@ Partial Public Class NumericOps
             Return _pointer
         End Function
 
-        Public Overrides Function GetInt32() As Integer
-            Return _node.GetInt32()
+        Public Overrides Function ToInt32() As Integer
+            Return _node.ToInt32()
         End Function
 
         ''' <summary>
@@ -472,8 +499,8 @@ Partial Public Class NumericOps
             End If
         End Function
 
-        Public Overrides Function GetInt64() As Int64
-            Return _node.GetInt64()
+        Public Overrides Function ToInt64() As Int64
+            Return _node.ToInt64()
         End Function
 
         ''' <summary>
@@ -487,44 +514,44 @@ Partial Public Class NumericOps
             Return _node.GetTypeCode()
         End Function
 
-        Public Overrides Function GetSByte() As SByte
-            Return _node.GetSByte()
+        Public Overrides Function ToSByte() As SByte
+            Return _node.ToSByte()
         End Function
 
-        Public Overrides Function GetUInt16() As UInt16
-            Return _node.GetUInt16()
+        Public Overrides Function ToUInt16() As UInt16
+            Return _node.ToUInt16()
         End Function
 
-        Public Overrides Function GetDouble() As Double
-            Return _node.GetDouble()
+        Public Overrides Function ToDouble() As Double
+            Return _node.ToDouble()
         End Function
 
-        Public Overrides Function GetInt16() As Int16
-            Return _node.GetInt16()
+        Public Overrides Function ToInt16() As Int16
+            Return _node.ToInt16()
         End Function
 
-        Public Overrides Function GetUInt32() As UInt32
-            Return _node.GetUInt32()
+        Public Overrides Function ToUInt32() As UInt32
+            Return _node.ToUInt32()
         End Function
 
-        Public Overrides Function GetByte() As Byte
-            Return _node.GetByte()
+        Public Overrides Function ToByte() As Byte
+            Return _node.ToByte()
         End Function
 
-        Public Overrides Function GetSingle() As Single
-            Return _node.GetSingle()
+        Public Overrides Function ToSingle() As Single
+            Return _node.ToSingle()
         End Function
 
-        Public Overrides Function GetUInt64() As UInt64
-            Return _node.GetUInt64()
+        Public Overrides Function ToUInt64() As UInt64
+            Return _node.ToUInt64()
         End Function
 
         Public Overrides Function ConvertTo(targetType As Type, flag As Boolean) As Object
             Return _node.ConvertTo(targetType, flag)
         End Function
 
-        Public Overrides Function GetNativeUInt() As UIntPtr
-            Return _node.GetNativeUInt()
+        Public Overrides Function ToNativeUInt() As UIntPtr
+            Return _node.ToNativeUInt()
         End Function
 
     End Class
@@ -559,20 +586,20 @@ Partial Public Class NumericOps
             Return _node.GetNativePointer()
         End Function
 
-        Public Overrides Function GetUInt32() As UInteger
-            Return _node.GetUInt32()
+        Public Overrides Function ToUInt32() As UInteger
+            Return _node.ToUInt32()
         End Function
 
-        Public Overrides Function GetInt64() As Long
-            Return _node.GetInt64()
+        Public Overrides Function ToInt64() As Long
+            Return _node.ToInt64()
         End Function
 
-        Public Overrides Function GetInt32() As Integer
-            Return _node.GetInt32()
+        Public Overrides Function ToInt32() As Integer
+            Return _node.ToInt32()
         End Function
 
-        Public Overrides Function GetUInt64() As ULong
-            Return _node.GetUInt64()
+        Public Overrides Function ToUInt64() As ULong
+            Return _node.ToUInt64()
         End Function
 
         Public Overrides Function ConvertTo(targetType As Type, flag As Boolean) As Object
@@ -596,34 +623,34 @@ Partial Public Class NumericOps
             Return New UIntPtrNode(_pointer)
         End Function
 
-        Public Overrides Function GetSByte() As SByte
-            Return _node.GetSByte()
+        Public Overrides Function ToSByte() As SByte
+            Return _node.ToSByte()
         End Function
 
-        Public Overrides Function GetUInt16() As UInt16
-            Return _node.GetUInt16()
+        Public Overrides Function ToUInt16() As UInt16
+            Return _node.ToUInt16()
         End Function
 
-        Public Overrides Function GetDouble() As Double
-            Return _node.GetDouble()
+        Public Overrides Function ToDouble() As Double
+            Return _node.ToDouble()
         End Function
 
-        Public Overrides Function GetInt16() As Int16
-            Return _node.GetInt16()
+        Public Overrides Function ToInt16() As Int16
+            Return _node.ToInt16()
         End Function
 
-        Public Overrides Function GetByte() As Byte
-            Return _node.GetByte()
+        Public Overrides Function ToByte() As Byte
+            Return _node.ToByte()
         End Function
 
-        Public Overrides Function GetSingle() As Single
-            Return _node.GetSingle()
+        Public Overrides Function ToSingle() As Single
+            Return _node.ToSingle()
         End Function
 
         ''' <summary>
         ''' Returned directly from the stored pointer rather than rebuilt from the signed node.
         ''' </summary>
-        Public Overrides Function GetNativeUInt() As UIntPtr
+        Public Overrides Function ToNativeUInt() As UIntPtr
             Return _pointer
         End Function
 
@@ -670,46 +697,46 @@ Partial Public Class NumericOps
         ''' </summary>
         Public Overrides Function GetNativePointer() As IntPtr
             If IntPtr.Size <> 4 Then
-                Return New IntPtr(GetInt64())
+                Return New IntPtr(ToInt64())
             Else
-                Return New IntPtr(GetInt32())
+                Return New IntPtr(ToInt32())
             End If
         End Function
 
-        Public Overrides Function GetInt64() As Int64
-            Return _node.GetInt64()
+        Public Overrides Function ToInt64() As Int64
+            Return _node.ToInt64()
         End Function
 
-        Public Overrides Function GetInt32() As Integer
-            Return _node.GetInt32()
+        Public Overrides Function ToInt32() As Integer
+            Return _node.ToInt32()
         End Function
 
-        Public Overrides Function GetUInt64() As UInt64
-            Return _node.GetUInt64()
+        Public Overrides Function ToUInt64() As UInt64
+            Return _node.ToUInt64()
         End Function
 
         Public Overrides Function GetTypeCode() As TypeCode
             Return _node.GetTypeCode()
         End Function
 
-        Public Overrides Function GetSByte() As SByte
-            Return _node.GetSByte()
+        Public Overrides Function ToSByte() As SByte
+            Return _node.ToSByte()
         End Function
 
-        Public Overrides Function GetUInt16() As UInt16
-            Return _node.GetUInt16()
+        Public Overrides Function ToUInt16() As UInt16
+            Return _node.ToUInt16()
         End Function
 
-        Public Overrides Function GetDouble() As Double
-            Return _node.GetDouble()
+        Public Overrides Function ToDouble() As Double
+            Return _node.ToDouble()
         End Function
 
-        Public Overrides Function GetInt16() As Int16
-            Return _node.GetInt16()
+        Public Overrides Function ToInt16() As Int16
+            Return _node.ToInt16()
         End Function
 
-        Public Overrides Function GetUInt32() As UInt32
-            Return _node.GetUInt32()
+        Public Overrides Function ToUInt32() As UInt32
+            Return _node.ToUInt32()
         End Function
 
         Public Overrides Function GetValue() As Object
@@ -732,24 +759,24 @@ Partial Public Class NumericOps
             Return _node.ConvertTo(targetType, flag)
         End Function
 
-        Public Overrides Function GetInner() As IOperand
-            Return _node.GetInner()
+        Public Overrides Function ToIntBox() As IConvertibleValue
+            Return _node.ToIntBox()
         End Function
 
-        Public Overrides Function GetNativeUInt() As UIntPtr
+        Public Overrides Function ToNativeUInt() As UIntPtr
             If IntPtr.Size = 4 Then
-                Return New UIntPtr(GetUInt32())
+                Return New UIntPtr(ToUInt32())
             Else
-                Return New UIntPtr(GetUInt64())
+                Return New UIntPtr(ToUInt64())
             End If
         End Function
 
-        Public Overrides Function GetByte() As Byte
-            Return _node.GetByte()
+        Public Overrides Function ToByte() As Byte
+            Return _node.ToByte()
         End Function
 
-        Public Overrides Function GetSingle() As Single
-            Return _node.GetSingle()
+        Public Overrides Function ToSingle() As Single
+            Return _node.ToSingle()
         End Function
 
         Public Overrides Function Clone() As IOperand
@@ -763,6 +790,10 @@ Partial Public Class NumericOps
         Public Overrides Function GetValueType() As Type
             Return _enumValue.GetType()
         End Function
+
+        Public Sub New(value As [Enum])
+            SetValue(value)
+        End Sub
 
     End Class
 

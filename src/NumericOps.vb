@@ -72,7 +72,7 @@ Partial Public Class NumericOps
             Return New Int32Value(result)
         End Function
 
-        Public Overrides Function ToInt642() As Long
+        Public Overrides Function ToInt64() As Long
             Return _value
         End Function
 
@@ -155,7 +155,7 @@ Partial Public Class NumericOps
             Return New UInt64Box(BitConverter.ToUInt64(BitConverter.GetBytes(_number), 0))
         End Function
 
-        Public Overrides Function ToUIntPtr() As UIntPtr
+        Public Overrides Function ToNativeUInt() As UIntPtr
             Dim value As ULong
             ' In a 32-bit process only the low 32 bits are passed, which keeps the value within 32
             ' bits.
@@ -167,7 +167,7 @@ Partial Public Class NumericOps
             Return New UIntPtr(value)
         End Function
 
-        Public Overrides Function IsGreaterThan() As Boolean
+        Public Overrides Function HasValue() As Boolean
             ' True for any nonzero value, negative values included.
             Return _number <> 0L
         End Function
@@ -193,7 +193,7 @@ Partial Public Class NumericOps
             Return CSByte(_number << 56 >> 56)
         End Function
 
-        Public Overrides Sub AssignFromObject(ByVal value As Object)
+        Public Overrides Sub SetValue(ByVal value As Object)
             _number = Convert.ToInt64(value)
         End Sub
 
@@ -283,7 +283,7 @@ Partial Public Class NumericOps
             Return TypeCode.Int64
         End Function
 
-        Public Overrides Function Copy() As IOperand
+        Public Overrides Function Clone() As IOperand
             Return New Int64Value(_number)
         End Function
 
@@ -326,19 +326,19 @@ Partial Public Class NumericOps
             Return New Int32Value(result)
         End Function
 
-        Public Overrides Function ToInt643() As Long
+        Public Overrides Function ToInt64() As Long
             Return _number
         End Function
 
-        Public Overrides Function ToPointer2() As IntPtr
-            Return Me.ToIntPtr()
+        Public Overrides Function GetNativePointer() As IntPtr
+            Return Me.ToNativeInt()
         End Function
 
         ''' <summary>
         ''' IntPtr and UIntPtr are tested before the Select because Type.GetTypeCode reports them as
         ''' Object.
         ''' </summary>
-        Public Overrides Function ConvertToType(ByVal targetType As Type, ByVal sourceIsUnsigned As Boolean) As Object
+        Public Overrides Function ConvertTo(ByVal targetType As Type, ByVal sourceIsUnsigned As Boolean) As Object
             If targetType = GetType(IntPtr) Then
                 If sourceIsUnsigned Then
                     Return New IntPtr(CLng(CULng(_number)))
@@ -406,7 +406,7 @@ Partial Public Class NumericOps
             Throw New ArgumentException()
         End Function
 
-        Public Overrides Function ToObject() As Object
+        Public Overrides Function GetValue() As Object
             Return _number
         End Function
 
@@ -451,7 +451,7 @@ Partial Public Class NumericOps
             Return New Int64Value(signedValue >> (signedCount And 63))
         End Function
 
-        Public Overrides Function ToIntPtr() As IntPtr
+        Public Overrides Function ToNativeInt() As IntPtr
             Dim value As Long
             ' In a 32-bit process the low 32 bits are sign-extended, which keeps the value within
             ' Int32 range.
@@ -463,7 +463,7 @@ Partial Public Class NumericOps
             Return New IntPtr(value)
         End Function
 
-        Public Overrides Function ToInt322() As Integer
+        Public Overrides Function ToInt32() As Integer
             ' Low 32 bits, sign-extended, so any Long converts without overflow.
             Return CInt(_number << 32 >> 32)
         End Function
@@ -507,6 +507,10 @@ Partial Public Class NumericOps
         Public Overrides Function ToUInt32() As UInteger
             Return CUInt(_number And &HFFFFFFFFL)
         End Function
+
+        Public Sub New(ByVal value As Long)
+            _number = value
+        End Sub
 
     End Class
 
