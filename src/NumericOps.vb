@@ -118,6 +118,168 @@ Partial Public Class NumericOps
             Return New Int32Value(a And b)
         End Function
 
+        Public Overrides Function GetValue() As Object
+            Return _value
+        End Function
+
+        Public Overrides Sub SetValue(ByVal value As Object)
+            _value = Convert.ToInt32(value)
+        End Sub
+
+        Public Overrides Function Clone() As IOperand
+            Return New Int32Value(_value)
+        End Function
+
+        Public Overrides Function GetTypeCode() As TypeCode
+            Return TypeCode.Int32
+        End Function
+
+        Public Overrides Function AsUnsigned() As IOperand
+            ' The same 32 bits read as UInteger. For example, -1 gives 4294967295.
+            Return New UInt32Box(ToUInt32())
+        End Function
+
+        ''' <summary>
+        ''' Keeps only the low 32 bits, zero-extended, so -1 gives 4294967295.
+        ''' </summary>
+        Public Overrides Function ToUInt32() As UInteger
+            Return CUInt(_value And &HFFFFFFFFL)
+        End Function
+
+        Public Overrides Function ToInt16() As Short
+            ' Low 16 bits, sign-extended. For example, &H18000 gives -32768.
+            Return CShort(_value << 16 >> 16)
+        End Function
+
+        Public Overrides Function ToUInt16() As UShort
+            Return CUShort(_value And &HFFFF)
+        End Function
+
+        Public Overrides Function ToByte() As Byte
+            Return CByte(_value And &HFF)
+        End Function
+
+        Public Overrides Function ToSByte() As SByte
+            ' Low 8 bits, sign-extended. For example, 255 gives -1.
+            Return CSByte(_value << 24 >> 24)
+        End Function
+
+        Public Overrides Function ToChar() As Char
+            ' Uses the low 16 bits as a UTF-16 code unit.
+            Return ChrW(_value And &HFFFF)
+        End Function
+
+        ''' <summary>
+        ''' Every 32-bit value, read as Integer or as UInteger, fits in a Long, so Int64Value's
+        ''' checked conversion gives the answer: OverflowException out of range, ArgumentException
+        ''' for a target it does not list.
+        ''' </summary>
+        Public Overrides Function ConvertTo(ByVal targetType As Type, ByVal sourceIsUnsigned As Boolean) As Object
+            Dim source As Long = If(sourceIsUnsigned, CLng(ToUInt32()), CLng(_value))
+            Return New Int64Value(source).ConvertTo(targetType, False)
+        End Function
+
+        Public Shared Function Subtract(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
+            Dim result As Integer
+            If isUnsigned Then
+                Dim a As UInteger = left.ToUInt32()
+                Dim b As UInteger = right.ToUInt32()
+                Dim difference As UInteger
+                If checkOverflow Then
+                    difference = a - b
+                Else
+                    ' The Long difference is exact, and the mask wraps it to 32 bits: 1 - 3 gives
+                    ' 4294967294.
+                    difference = CUInt((CLng(a) - CLng(b)) And &HFFFFFFFFL)
+                End If
+                result = CInt(CLng(difference) << 32 >> 32)
+            Else
+                Dim a As Integer = left.ToInt32()
+                Dim b As Integer = right.ToInt32()
+                If checkOverflow Then
+                    result = a - b
+                Else
+                    ' Integer.MinValue - 1 wraps to Integer.MaxValue.
+                    result = CInt((CLng(a) - CLng(b)) << 32 >> 32)
+                End If
+            End If
+            Return New Int32Value(result)
+        End Function
+
+        ''' <summary>
+        ''' A zero divisor raises DivideByZeroException. In the unsigned case the quotient's bits
+        ''' are stored unchanged.
+        ''' </summary>
+        Public Shared Function Divide(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+            Dim result As Integer
+            If isUnsigned Then
+                Dim a As UInteger = left.ToUInt32()
+                Dim b As UInteger = right.ToUInt32()
+                result = CInt(CLng(a \ b) << 32 >> 32)
+            Else
+                Dim a As Integer = left.ToInt32()
+                Dim b As Integer = right.ToInt32()
+                result = a \ b
+            End If
+            Return New Int32Value(result)
+        End Function
+
+        ''' <summary>
+        ''' A zero divisor makes Mod raise DivideByZeroException.
+        ''' </summary>
+        Public Shared Function Remainder(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+            If isUnsigned Then
+                Dim a As UInteger = left.ToUInt32()
+                Dim b As UInteger = right.ToUInt32()
+                Return New Int32Value(CInt(CLng(a Mod b) << 32 >> 32))
+            End If
+
+            Dim dividend As Integer = left.ToInt32()
+            Dim divisor As Integer = right.ToInt32()
+            Return New Int32Value(dividend Mod divisor)
+        End Function
+
+        Public Shared Function Negate(ByVal operand As IOperand) As IOperand
+            Dim value As Integer = operand.ToInt32()
+            ' Integer.MinValue has no positive counterpart and is returned unchanged.
+            Dim negated As Integer = If(value = Integer.MinValue, Integer.MinValue, -value)
+            Return New Int32Value(negated)
+        End Function
+
+        Public Shared Function [Not](ByVal operand As IOperand) As IOperand
+            Dim value As Integer = operand.ToInt32()
+            Return New Int32Value(Not value)
+        End Function
+
+        Public Shared Function [Or](ByVal left As IOperand, ByVal right As IOperand) As IOperand
+            Dim a As Integer = left.ToInt32()
+            Dim b As Integer = right.ToInt32()
+            Return New Int32Value(a Or b)
+        End Function
+
+        ''' <summary>
+        ''' Only the low 5 bits of the count are used, so a count of 32 shifts by 0.
+        ''' </summary>
+        Public Shared Function ShiftLeft(ByVal left As IOperand, ByVal right As IOperand) As IOperand
+            Dim value As Integer = left.ToInt32()
+            Dim count As Integer = right.ToInt32()
+            Return New Int32Value(value << (count And 31))
+        End Function
+
+        ''' <summary>
+        ''' The count is masked to 0–31. The unsigned path shifts in zeros, and the signed path
+        ''' copies the sign bit.
+        ''' </summary>
+        Public Shared Function ShiftRight(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+            Dim count As Integer = right.ToInt32() And 31
+            If isUnsigned Then
+                Dim shifted As UInteger = left.ToUInt32() >> count
+                Return New Int32Value(CInt(CLng(shifted) << 32 >> 32))
+            End If
+
+            Return New Int32Value(left.ToInt32() >> count)
+        End Function
+
         Public Sub New(ByVal value As Integer)
             _value = value
         End Sub
