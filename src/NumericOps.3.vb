@@ -21,7 +21,7 @@ Partial Public Class NumericOps
         End Sub
 
         Public Overrides Function ToByte() As Byte
-            Return CType(_sbyteValue, Byte)
+            Return CByte(_sbyteValue And &HFF)
         End Function
 
         Public Overrides Function ToInt16() As Int16
@@ -68,7 +68,7 @@ Partial Public Class NumericOps
         End Function
 
         Public Overrides Function ToInt32() As Int32
-            Return CType(_uint32Value, Int32)
+            Return CInt(CLng(_uint32Value) << 32 >> 32)
         End Function
 
         Public Overrides Function ToByte() As Byte
@@ -136,7 +136,7 @@ Partial Public Class NumericOps
         End Function
 
         Public Overrides Function ToInt64() As Int64
-            Return CType(_uint64Value, Int64)
+            Return BitConverter.ToInt64(BitConverter.GetBytes(_uint64Value), 0)
         End Function
 
         Public Overrides Function ToInt32() As Int32

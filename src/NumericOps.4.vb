@@ -573,9 +573,9 @@ Partial Public Class NumericOps
 
         Private Shared Function NodeFromUIntPtr(pointer As UIntPtr) As IOperand
             If IntPtr.Size <> 4 Then
-                Return New Int64Value(CLng(pointer.ToUInt64()))
+                Return New Int64Value(BitConverter.ToInt64(BitConverter.GetBytes(pointer.ToUInt64()), 0))
             Else
-                Return New Int32Value(CInt(pointer.ToUInt32()))
+                Return New Int32Value(CInt(CLng(pointer.ToUInt32()) << 32 >> 32))
             End If
         End Function
 
@@ -679,13 +679,13 @@ Partial Public Class NumericOps
             Select Case code
                 Case TypeCode.Byte, TypeCode.UInt16, TypeCode.UInt32
                     unsignedValue = Convert.ToUInt32(enumValue)
-                    Return New Int32Value(CInt(unsignedValue))
+                    Return New Int32Value(CInt(CLng(unsignedValue) << 32 >> 32))
                 Case TypeCode.SByte, TypeCode.Int16, TypeCode.Int32
                     Return New Int32Value(Convert.ToInt32(enumValue))
                 Case TypeCode.Int64
                     Return New Int64Value(Convert.ToInt64(enumValue))
                 Case TypeCode.UInt64
-                    Return New Int64Value(CLng(Convert.ToUInt64(enumValue)))
+                    Return New Int64Value(BitConverter.ToInt64(BitConverter.GetBytes(Convert.ToUInt64(enumValue)), 0))
             End Select
 
             ' Reached for any underlying type code not listed above. Such enums cannot be wrapped.
