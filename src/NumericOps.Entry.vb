@@ -59,4 +59,188 @@ Partial Public Class NumericOps
         Return operand
     End Function
 
+    ''' <summary>
+    ''' The wider of the two operands' stack kinds (Int32, Int64, Single, Double, in that order),
+    ''' or Object when either operand is of another kind.
+    ''' </summary>
+    Private Shared Function WiderTypeCode(ByVal left As IOperand, ByVal right As IOperand) As TypeCode
+        Dim order As TypeCode() = {TypeCode.Int32, TypeCode.Int64, TypeCode.Single, TypeCode.Double}
+        Dim leftRank As Integer = Array.IndexOf(order, left.GetTypeCode())
+        Dim rightRank As Integer = Array.IndexOf(order, right.GetTypeCode())
+        If leftRank < 0 OrElse rightRank < 0 Then
+            Return TypeCode.Object
+        End If
+        Return order(Math.Max(leftRank, rightRank))
+    End Function
+
+    Public Shared Function Add(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
+        If TypeOf left Is PointerBox OrElse TypeOf right Is PointerBox Then
+            Return PointerBox.AddValues(left, right, checkOverflow, isUnsigned)
+        End If
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.Add(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Int64
+                Return Int64Value.Sum(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Single
+                Return SingleBox.AddSingle(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Double
+                Return DoubleBox.AddDouble(left, right, checkOverflow, isUnsigned)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function Subtract(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
+        If TypeOf left Is PointerBox OrElse TypeOf right Is PointerBox Then
+            Return PointerBox.SubtractValues(left, right, checkOverflow, isUnsigned)
+        End If
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.Subtract(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Int64
+                Return Int64Value.Subtract(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Single
+                Return SingleBox.SubtractSingle(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Double
+                Return DoubleBox.SubtractDouble(left, right, checkOverflow, isUnsigned)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function Multiply(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.Multiply(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Int64
+                Return Int64Value.MultiplyLong(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Single
+                Return SingleBox.MultiplySingle(left, right, checkOverflow, isUnsigned)
+            Case TypeCode.Double
+                Return DoubleBox.MultiplyDouble(left, right, checkOverflow, isUnsigned)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function Divide(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.Divide(left, right, isUnsigned)
+            Case TypeCode.Int64
+                Return Int64Value.Divide(left, right, isUnsigned)
+            Case TypeCode.Single
+                Return SingleBox.DivideSingle(left, right, isUnsigned)
+            Case TypeCode.Double
+                Return DoubleBox.DivideDouble(left, right, isUnsigned)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function Remainder(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.Remainder(left, right, isUnsigned)
+            Case TypeCode.Int64
+                Return Int64Value.Remainder(left, right, isUnsigned)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function Negate(ByVal operand As IOperand) As IOperand
+        Select Case operand.GetTypeCode()
+            Case TypeCode.Int32
+                Return Int32Value.Negate(operand)
+            Case TypeCode.Int64
+                Return Int64Value.Negate(operand)
+            Case TypeCode.Single
+                Return SingleBox.NegateSingle(operand)
+            Case TypeCode.Double
+                Return DoubleBox.NegateDouble(operand)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function [And](ByVal left As IOperand, ByVal right As IOperand) As IOperand
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.And(left, right)
+            Case TypeCode.Int64
+                Return Int64Value.BitwiseAnd(left, right)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function [Or](ByVal left As IOperand, ByVal right As IOperand) As IOperand
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.Or(left, right)
+            Case TypeCode.Int64
+                Return Int64Value.BitwiseOr(left, right)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function [Xor](ByVal left As IOperand, ByVal right As IOperand) As IOperand
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.Xor(left, right)
+            Case TypeCode.Int64
+                Return Int64Value.Xor(left, right)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function [Not](ByVal operand As IOperand) As IOperand
+        Select Case operand.GetTypeCode()
+            Case TypeCode.Int32
+                Return Int32Value.Not(operand)
+            Case TypeCode.Int64
+                Return Int64Value.BitwiseNot(operand)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function ShiftLeft(ByVal left As IOperand, ByVal right As IOperand) As IOperand
+        Select Case left.GetTypeCode()
+            Case TypeCode.Int32
+                Return Int32Value.ShiftLeft(left, right)
+            Case TypeCode.Int64
+                Return Int64Value.ShiftLeft(left, right)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    Public Shared Function ShiftRight(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+        Select Case left.GetTypeCode()
+            Case TypeCode.Int32
+                Return Int32Value.ShiftRight(left, right, isUnsigned)
+            Case TypeCode.Int64
+                Return Int64Value.ShiftRight(left, right, isUnsigned)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
+    ''' <summary>
+    ''' Returns an Int32Value code: 1 equal, 32 less (or unordered), 16 greater. Objects compare
+    ''' by reference identity.
+    ''' </summary>
+    Public Shared Function Compare(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+        If TypeOf left Is PointerBox OrElse TypeOf right Is PointerBox Then
+            Return PointerBox.CompareValues(left, right, isUnsigned)
+        End If
+        If left.GetTypeCode() = TypeCode.Object OrElse right.GetTypeCode() = TypeCode.Object Then
+            Return ObjectBox.CompareValues(left, right)
+        End If
+        Select Case WiderTypeCode(left, right)
+            Case TypeCode.Int32
+                Return Int32Value.ConditionalSelect(left, right, isUnsigned)
+            Case TypeCode.Int64
+                Return Int64Value.CompareToInt(left, right, isUnsigned)
+            Case TypeCode.Single
+                Return SingleBox.CompareSingle(left, right, isUnsigned)
+            Case TypeCode.Double
+                Return DoubleBox.CompareDouble(left, right, isUnsigned)
+        End Select
+        Throw New InvalidOperationException
+    End Function
+
 End Class
