@@ -110,7 +110,13 @@ Partial Public Class NumericOps
         End Function
 
         Public Overridable Sub SetField(ByVal field As Reflection.FieldInfo, ByVal value As Object)
-            field.SetValue(GetValue(), value)
+            ' A boxed struct passed as Object would be copied, so it is passed as ValueType.
+            Dim box As ValueType = TryCast(GetValue(), ValueType)
+            If box Is Nothing Then
+                field.SetValue(GetValue(), value)
+            Else
+                field.SetValue(box, value)
+            End If
         End Sub
 
     End Class

@@ -7,7 +7,7 @@ Partial Public Class NumericOps
         Inherits IConvertibleValue
 
         Public Overrides Function Clone() As IOperand
-            Dim copy As Object = Nothing
+            Dim copy As ValueType = Nothing
 
             If _innerValue IsNot Nothing Then
                 Dim valueType As Type = _innerValue.GetType()
@@ -400,7 +400,11 @@ Partial Public Class NumericOps
             Dim target As Object
 
             target = GetValue()
-            field.SetValue(target, value)
+            If TypeOf target Is ValueType Then
+                field.SetValue(DirectCast(target, ValueType), value)
+            Else
+                field.SetValue(target, value)
+            End If
 
             ' Structs have TypeCode.Object, so the write-back skips the conversions in SetValue
             ' and stores the box as is.
