@@ -243,4 +243,31 @@ Partial Public Class NumericOps
         Throw New InvalidOperationException
     End Function
 
+    ''' <summary>
+    ''' A reference to a field of the value container holds. Writes go through the container's
+    ''' SetField, so a container holding a struct keeps the change.
+    ''' </summary>
+    Public Shared Function FieldOf(ByVal container As IOperand, ByVal field As Reflection.FieldInfo) As IOperand
+        Return New FieldAccessNode(field, container)
+    End Function
+
+    Public Shared Function ElementOf(ByVal array As Array, ByVal index As Integer) As IOperand
+        Return New ArrayElementNode(array, index)
+    End Function
+
+    Public Shared Function ForwardTo(ByVal target As IOperand) As IOperand
+        Return New ForwardingNode(target)
+    End Function
+
+    Public Shared Function WithBarrier(ByVal node As IOperand) As IOperand
+        Return New MemoryBarrierNode(node)
+    End Function
+
+    ''' <summary>
+    ''' Reads come from second; a write goes to second first, then first takes what second holds.
+    ''' </summary>
+    Public Shared Function Pair(ByVal first As IOperand, ByVal second As IOperand) As IOperand
+        Return New PairNode(second, first)
+    End Function
+
 End Class
