@@ -8,7 +8,7 @@ Partial Public Class NumericOps
         '''</summary>
         Public Shared Function MultiplyLong(ByVal left As IOperand, ByVal right As IOperand, ByVal checkOverflow As Boolean, ByVal isUnsigned As Boolean) As IOperand
             ' The result is always held as a signed Int64Value. isUnsigned only selects whether
-            ' operands are read through AsUInt64 or AsLong, and with that which range a checked
+            ' operands are read through ToUInt64 or ToInt64, and with that which range a checked
             ' product must fit.
             Dim product As Long
             If isUnsigned Then
@@ -343,7 +343,7 @@ Partial Public Class NumericOps
     Partial Private NotInheritable Class DoubleBox
         Inherits IConvertibleValue
         ''' <summary>
-        ''' Holds a Double under the same truncation and IEEE rules as SingleBox. SetFromObject is
+        ''' Holds a Double under the same truncation and IEEE rules as SingleBox. SetValue is
         ''' stricter, accepting only a boxed Double.
         ''' </summary>
         Private _doubleValue As Double
@@ -571,7 +571,7 @@ Partial Public Class NumericOps
         '''</summary>
         Public Overrides Sub SetValue(ByVal value As Object)
             ' DirectCast unboxes only a boxed Double. A boxed Single, Integer or String raises
-            ' InvalidCastException, unlike SingleBox.SetFromObject, which converts through
+            ' InvalidCastException, unlike SingleBox.SetValue, which converts through
             ' Convert.ToSingle.
             _doubleValue = DirectCast(value, Double)
         End Sub
@@ -584,7 +584,7 @@ Partial Public Class NumericOps
     Partial Private NotInheritable Class StringBox
         Inherits IConvertibleValue
         ''' <summary>
-        ''' Holds a string or Nothing. Nothing is a distinct state, reported as False by AsBoolean.
+        ''' Holds a string or Nothing. Nothing is a distinct state, reported as False by HasValue.
         ''' </summary>
         Private _stringValue As String
 
@@ -618,7 +618,7 @@ Partial Public Class NumericOps
             Dim text As String
             If value Is Nothing Then
                 ' Nothing is kept as Nothing rather than passed to Convert.ToString, which would
-                ' turn it into String.Empty. AsBoolean relies on the difference.
+                ' turn it into String.Empty. HasValue relies on the difference.
                 text = Nothing
             Else
                 text = Convert.ToString(value)
@@ -742,7 +742,7 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            ' Goes through AsInt32, so the Int32Value holds the sign-extended value.
+            ' Goes through ToInt32, so the Int32Value holds the sign-extended value.
             Dim value As Integer = ToInt32()
             Return New Int32Value(value)
         End Function
@@ -797,7 +797,7 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to Int32.
         '''</summary>
         Public Overrides Function ToInt32() As Integer
-            ' Zero-extended, so values 32768 to 65535 stay positive, unlike in AsInt16.
+            ' Zero-extended, so values 32768 to 65535 stay positive, unlike in ToInt16.
             Return _ushortValue
         End Function
 
@@ -806,7 +806,7 @@ Partial Public Class NumericOps
         '''</summary>
         Public Overrides Function ToSByte() As SByte
             Dim value As UShort = _ushortValue
-            ' Same byte sign-extension as Int16Box.AsSByte: 255 gives -1, and 384 gives -128.
+            ' Same byte sign-extension as Int16Box.ToSByte: 255 gives -1, and 384 gives -128.
             Return CSByte((CInt(value) << 24) >> 24)
         End Function
 

@@ -76,7 +76,7 @@ Partial Public Class NumericOps
         End Function
 
         ''' <summary>
-        ''' The wrapper is the signed 32-bit kind, so the value goes through ToInt323 first.
+        ''' The wrapper is the signed 32-bit kind, so the value goes through ToInt32 first.
         ''' </summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
             Return New Int32Value(Me.ToInt32())
@@ -87,7 +87,7 @@ Partial Public Class NumericOps
         End Function
 
         ''' <summary>
-        ''' The value is boxed as UInt32, matching GetNativeType, not the signed wrapper form.
+        ''' The value is boxed as UInt32, matching GetValueType, not the signed wrapper form.
         ''' </summary>
         Public Overrides Function GetValue() As Object
             Return _uint32Value
@@ -148,7 +148,7 @@ Partial Public Class NumericOps
         End Function
 
         ''' <summary>
-        ''' The wrapper is the signed 64-bit kind, so the value goes through ToInt644 first.
+        ''' The wrapper is the signed 64-bit kind, so the value goes through ToInt64 first.
         ''' </summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
             Return New Int64Value(Me.ToInt64())
@@ -159,7 +159,7 @@ Partial Public Class NumericOps
         End Function
 
         ''' <summary>
-        ''' The value is boxed as UInt64, matching GetNativeType.
+        ''' The value is boxed as UInt64, matching GetValueType.
         ''' </summary>
         Public Overrides Function GetValue() As Object
             Return _uint64Value

@@ -584,7 +584,7 @@ Partial Public Class NumericOps
         End Function
 
         ''' <summary>
-        ''' Goes through the signed node, unlike GetNativeUInt.
+        ''' Goes through the signed node, unlike ToNativeUInt.
         ''' </summary>
         Public Overrides Function GetNativePointer() As IntPtr
             Return _node.GetNativePointer()
@@ -697,7 +697,7 @@ Partial Public Class NumericOps
         End Function
 
         ''' <summary>
-        ''' The pointer width follows the process: 32-bit reads GetInt32, 64-bit reads GetInt64.
+        ''' The pointer width follows the process: 32-bit reads ToInt32, 64-bit reads ToInt64.
         ''' </summary>
         Public Overrides Function GetNativePointer() As IntPtr
             If IntPtr.Size <> 4 Then
