@@ -101,8 +101,15 @@ Partial Public Class NumericOps
             Return Convert.ChangeType(GetValue(), targetType)
         End Function
 
+        ''' <summary>
+        ''' The value read unsigned, through its stack form.
+        ''' </summary>
         Public Overridable Function AsUnsigned() As IOperand
-            Return Me
+            Dim stackForm As IConvertibleValue = ToIntBox()
+            If stackForm Is Me Then
+                Return Me
+            End If
+            Return stackForm.AsUnsigned()
         End Function
 
         Public Overridable Function IsValid() As Boolean

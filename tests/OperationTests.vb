@@ -93,6 +93,7 @@ Public Class OperationTests
         Assert.Equal(4294967295.0, NumericOps.Add(I(-1), D(0), False, True).ToDouble())
         Assert.Equal(-1.0, NumericOps.Add(I(-1), D(0), False, False).ToDouble())
         Assert.Equal(4294967296.0F, NumericOps.Add(I(-1), zero, False, True).ToSingle())
+        Assert.Equal(4294967295.0, NumericOps.Add(NumericOps.Create(CShort(-1), GetType(Short)), D(0), False, True).ToDouble())
     End Sub
 
     <Fact>
