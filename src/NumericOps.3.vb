@@ -430,19 +430,18 @@ Partial Public Class NumericOps
                     leftUInt = left.ToUInt32()
                     rightUInt = right.ToUInt32()
                     If Not checkOverflow Then
-                        sumUInt = leftUInt + rightUInt
+                        sumUInt = Int32Value.Add(left, right, False, True).ToUInt32()
                     Else
                         sumUInt = leftUInt + rightUInt
                     End If
-                    ' Both branches do the same addition. The unsigned sum is then taken as Int32
-                    ' so it can build a 32-bit IntPtr.
-                    result32 = CType(sumUInt, Int32)
+                    ' The unsigned sum's bits are taken as Int32 so they can build a 32-bit IntPtr.
+                    result32 = CInt(CLng(sumUInt) << 32 >> 32)
                 Else
                     Dim leftInt, rightInt, sumInt As Int32
                     leftInt = left.ToInt32()
                     rightInt = right.ToInt32()
                     If Not checkOverflow Then
-                        sumInt = leftInt + rightInt
+                        sumInt = Int32Value.Add(left, right, False, False).ToInt32()
                     Else
                         sumInt = leftInt + rightInt
                     End If
@@ -456,17 +455,17 @@ Partial Public Class NumericOps
                     leftULong = left.ToUInt64()
                     rightULong = right.ToUInt64()
                     If Not checkOverflow Then
-                        sumULong = leftULong + rightULong
+                        sumULong = Int64Value.Sum(left, right, False, True).ToUInt64()
                     Else
                         sumULong = leftULong + rightULong
                     End If
-                    result64 = CType(sumULong, Int64)
+                    result64 = BitConverter.ToInt64(BitConverter.GetBytes(sumULong), 0)
                 Else
                     Dim leftLong, rightLong, sumLong As Int64
                     leftLong = left.ToInt64()
                     rightLong = right.ToInt64()
                     If Not checkOverflow Then
-                        sumLong = leftLong + rightLong
+                        sumLong = Int64Value.Sum(left, right, False, False).ToInt64()
                     Else
                         sumLong = leftLong + rightLong
                     End If
@@ -498,17 +497,17 @@ Partial Public Class NumericOps
                     leftUInt = left.ToUInt32()
                     rightUInt = right.ToUInt32()
                     If Not checkOverflow Then
-                        differenceUInt = leftUInt - rightUInt
+                        differenceUInt = Int32Value.Subtract(left, right, False, True).ToUInt32()
                     Else
                         differenceUInt = leftUInt - rightUInt
                     End If
-                    result32 = CType(differenceUInt, Int32)
+                    result32 = CInt(CLng(differenceUInt) << 32 >> 32)
                 Else
                     Dim leftInt, rightInt, differenceInt As Int32
                     leftInt = left.ToInt32()
                     rightInt = right.ToInt32()
                     If Not checkOverflow Then
-                        differenceInt = leftInt - rightInt
+                        differenceInt = Int32Value.Subtract(left, right, False, False).ToInt32()
                     Else
                         differenceInt = leftInt - rightInt
                     End If
@@ -522,17 +521,17 @@ Partial Public Class NumericOps
                     leftULong = left.ToUInt64()
                     rightULong = right.ToUInt64()
                     If Not checkOverflow Then
-                        differenceULong = leftULong - rightULong
+                        differenceULong = Int64Value.Subtract(left, right, False, True).ToUInt64()
                     Else
                         differenceULong = leftULong - rightULong
                     End If
-                    result64 = CType(differenceULong, Int64)
+                    result64 = BitConverter.ToInt64(BitConverter.GetBytes(differenceULong), 0)
                 Else
                     Dim leftLong, rightLong, differenceLong As Int64
                     leftLong = left.ToInt64()
                     rightLong = right.ToInt64()
                     If Not checkOverflow Then
-                        differenceLong = leftLong - rightLong
+                        differenceLong = Int64Value.Subtract(left, right, False, False).ToInt64()
                     Else
                         differenceLong = leftLong - rightLong
                     End If

@@ -113,13 +113,17 @@ Public Class OperationTests
     End Sub
 
     <Fact>
-    Public Sub PointerArithmeticKeepsThePointerType()
+    Public Sub PointerArithmeticKeepsThePointerTypeAndWrapsUnlessChecked()
         Dim moved As NumericOps.IOperand = NumericOps.Add(PointerAt(&H1000), I(8), False, False)
         Assert.Equal(GetType(Integer).MakePointerType(), moved.GetValueType())
         Assert.Equal(&H1008L, moved.ToInt64())
         Dim back As NumericOps.IOperand = NumericOps.Subtract(moved, I(8), False, False)
         Assert.Equal(GetType(Integer).MakePointerType(), back.GetValueType())
         Assert.Equal(&H1000L, back.ToInt64())
+        Assert.Equal(Long.MinValue, NumericOps.Add(PointerAt(Long.MaxValue), I(1), False, False).ToInt64())
+        Assert.Equal(-&H1000L, NumericOps.Subtract(PointerAt(&H1000), I(&H2000), False, True).ToInt64())
+        Assert.Equal(&H8000000000000000UL, NumericOps.Add(PointerAt(Long.MaxValue), I(1), True, True).ToUInt64())
+        Assert.Throws(Of OverflowException)(Function() NumericOps.Add(PointerAt(Long.MaxValue), I(1), True, False))
     End Sub
 
     <Fact>
