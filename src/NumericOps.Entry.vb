@@ -232,9 +232,9 @@ Partial Public Class NumericOps
         End If
         Select Case WiderTypeCode(left, right)
             Case TypeCode.Int32
-                Return Int32Value.ConditionalSelect(left, right, isUnsigned)
+                Return Int32Value.Compare(left, right, isUnsigned)
             Case TypeCode.Int64
-                Return Int64Value.CompareToInt(left, right, isUnsigned)
+                Return Int64Value.Compare(left, right, isUnsigned)
             Case TypeCode.Single
                 Return SingleBox.CompareSingle(left, right, isUnsigned)
             Case TypeCode.Double

@@ -550,8 +550,8 @@ Partial Public Class NumericOps
             Return _node.ToUInt64()
         End Function
 
-        Public Overrides Function ConvertTo(targetType As Type, flag As Boolean) As Object
-            Return _node.ConvertTo(targetType, flag)
+        Public Overrides Function ConvertTo(targetType As Type, sourceIsUnsigned As Boolean) As Object
+            Return _node.ConvertTo(targetType, sourceIsUnsigned)
         End Function
 
         Public Overrides Function ToNativeUInt() As UIntPtr
@@ -606,8 +606,8 @@ Partial Public Class NumericOps
             Return _node.ToUInt64()
         End Function
 
-        Public Overrides Function ConvertTo(targetType As Type, flag As Boolean) As Object
-            Return _node.ConvertTo(targetType, flag)
+        Public Overrides Function ConvertTo(targetType As Type, sourceIsUnsigned As Boolean) As Object
+            Return _node.ConvertTo(targetType, sourceIsUnsigned)
         End Function
 
         Public Overrides Function GetValue() As Object
@@ -759,8 +759,8 @@ Partial Public Class NumericOps
             _node = NodeFromEnum(_enumValue)
         End Sub
 
-        Public Overrides Function ConvertTo(targetType As Type, flag As Boolean) As Object
-            Return _node.ConvertTo(targetType, flag)
+        Public Overrides Function ConvertTo(targetType As Type, sourceIsUnsigned As Boolean) As Object
+            Return _node.ConvertTo(targetType, sourceIsUnsigned)
         End Function
 
         Public Overrides Function ToIntBox() As IConvertibleValue

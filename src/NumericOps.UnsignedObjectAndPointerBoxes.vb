@@ -321,8 +321,8 @@ Partial Public Class NumericOps
         ''' <summary>
         ''' Conversion works on the resolved integer address, not on the boxed Pointer object.
         ''' </summary>
-        Public Overrides Function ConvertTo(targetType As Type, flag As Boolean) As Object
-            Return _inner.ConvertTo(targetType, flag)
+        Public Overrides Function ConvertTo(targetType As Type, sourceIsUnsigned As Boolean) As Object
+            Return _inner.ConvertTo(targetType, sourceIsUnsigned)
         End Function
 
         Public Overrides Function GetValue() As Object

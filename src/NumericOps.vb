@@ -83,10 +83,10 @@ Partial Public Class NumericOps
         End Function
 
         ''' <summary>
-        ''' Returns 1 for equal, 32 for less than, and 16 for greater than. Int64Value.CompareToInt
+        ''' Returns 1 for equal, 32 for less than, and 16 for greater than. Int64Value.Compare
         ''' uses the same codes, so keep the two in step.
         ''' </summary>
-        Public Shared Function ConditionalSelect(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+        Public Shared Function Compare(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
             Dim result As Integer
             If isUnsigned Then
                 Dim a As UInteger = left.ToUInt32()
@@ -462,7 +462,7 @@ Partial Public Class NumericOps
             Return New Int64Value(Not value)
         End Function
 
-        Public Shared Function CompareToInt(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
+        Public Shared Function Compare(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
             Dim result As Integer
             If isUnsigned Then
                 Dim a As ULong = left.ToUInt64()
