@@ -224,18 +224,16 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to Int16.
         '''</summary>
         Public Overrides Function ToInt16() As Short
-            Dim value As Single = _singleValue
-            Return CShort(Fix(value))
+            Return CShort(Fix(_singleValue))
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to UInt64.
         '''</summary>
         Public Overrides Function ToUInt64() As ULong
-            Dim value As Single = _singleValue
             ' Values above -1 and below 0 truncate to 0 and convert. -1 and below do not fit in
             ' ULong and raise under the default checking.
-            Return CULng(Fix(value))
+            Return CULng(Fix(_singleValue))
         End Function
 
         '''<summary>
@@ -323,16 +321,14 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as an object.
         '''</summary>
         Public Overrides Function GetValue() As Object
-            Dim value As Single = _singleValue
-            Return value
+            Return _singleValue
         End Function
 
         '''<summary>
         '''Returns a copy of the current instance.
         '''</summary>
         Public Overrides Function Clone() As IOperand
-            Dim value As Single = _singleValue
-            Return New SingleBox(value)
+            Return New SingleBox(_singleValue)
         End Function
 
         Public Sub New(ByVal value As Single)
@@ -381,8 +377,7 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to Int32.
         '''</summary>
         Public Overrides Function ToInt32() As Integer
-            Dim value As Double = _doubleValue
-            Return CInt(Fix(value))
+            Return CInt(Fix(_doubleValue))
         End Function
 
         '''<summary>
@@ -441,8 +436,7 @@ Partial Public Class NumericOps
         '''Returns a copy of the current instance.
         '''</summary>
         Public Overrides Function Clone() As IOperand
-            Dim value As Double = _doubleValue
-            Return New DoubleBox(value)
+            Return New DoubleBox(_doubleValue)
         End Function
 
         '''<summary>
@@ -480,8 +474,7 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to Int64.
         '''</summary>
         Public Overrides Function ToInt64() As Long
-            Dim value As Double = _doubleValue
-            Return CLng(Fix(value))
+            Return CLng(Fix(_doubleValue))
         End Function
 
         '''<summary>
@@ -502,8 +495,7 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to character.
         '''</summary>
         Public Overrides Function ToChar() As Char
-            Dim value As Double = _doubleValue
-            Return ChrW(CUShort(Fix(value)))
+            Return ChrW(CUShort(Fix(_doubleValue)))
         End Function
 
         '''<summary>
@@ -517,8 +509,7 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to Int16.
         '''</summary>
         Public Overrides Function ToInt16() As Short
-            Dim value As Double = _doubleValue
-            Return CShort(Fix(value))
+            Return CShort(Fix(_doubleValue))
         End Function
 
         '''<summary>
@@ -538,8 +529,7 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to SByte.
         '''</summary>
         Public Overrides Function ToSByte() As SByte
-            Dim value As Double = _doubleValue
-            Return CSByte(Fix(value))
+            Return CSByte(Fix(_doubleValue))
         End Function
 
         '''<summary>
@@ -553,8 +543,7 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to UInt64.
         '''</summary>
         Public Overrides Function ToUInt64() As ULong
-            Dim value As Double = _doubleValue
-            Return CULng(Fix(value))
+            Return CULng(Fix(_doubleValue))
         End Function
 
         '''<summary>
@@ -637,18 +626,16 @@ Partial Public Class NumericOps
         '''Returns a copy of the current instance.
         '''</summary>
         Public Overrides Function Clone() As IOperand
-            Dim text As String = _stringValue
-            Return New StringBox(text)
+            Return New StringBox(_stringValue)
         End Function
 
         '''<summary>
         '''Returns whether the current instance holds a string.
         '''</summary>
         Public Overrides Function HasValue() As Boolean
-            Dim text As String = _stringValue
             ' True for any string that is not Nothing, whatever its content; only Nothing gives
             ' False.
-            Return text IsNot Nothing
+            Return _stringValue IsNot Nothing
         End Function
 
         Public Sub New(ByVal value As String)
@@ -668,8 +655,7 @@ Partial Public Class NumericOps
         '''Returns a copy of the current instance.
         '''</summary>
         Public Overrides Function Clone() As IOperand
-            Dim value As Short = _shortValue
-            Return New Int16Box(value)
+            Return New Int16Box(_shortValue)
         End Function
 
         '''<summary>
@@ -699,10 +685,9 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to UInt16.
         '''</summary>
         Public Overrides Function ToUInt16() As UShort
-            Dim value As Short = _shortValue
             ' The Short is sign-extended to Integer and then masked, so -1 gives 65535 instead of
             ' raising.
-            Return CUShort(value And &HFFFF)
+            Return CUShort(_shortValue And &HFFFF)
         End Function
 
         '''<summary>
@@ -743,8 +728,7 @@ Partial Public Class NumericOps
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
             ' Goes through ToInt32, so the Int32Value holds the sign-extended value.
-            Dim value As Integer = ToInt32()
-            Return New Int32Value(value)
+            Return New Int32Value(ToInt32())
         End Function
 
         Public Sub New(ByVal value As Short)
@@ -764,17 +748,15 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to Byte.
         '''</summary>
         Public Overrides Function ToByte() As Byte
-            Dim value As UShort = _ushortValue
             ' Keeps the low 8 bits: 300 gives 44.
-            Return CByte(value And &HFF)
+            Return CByte(_ushortValue And &HFF)
         End Function
 
         '''<summary>
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = ToInt32()
-            Return New Int32Value(value)
+            Return New Int32Value(ToInt32())
         End Function
 
         '''<summary>
@@ -789,8 +771,7 @@ Partial Public Class NumericOps
         '''generic type.
         '''</summary>
         Public Overrides Sub SetValue(ByVal value As Object)
-            Dim converted As UShort = Convert.ToUInt16(value)
-            _ushortValue = converted
+            _ushortValue = Convert.ToUInt16(value)
         End Sub
 
         '''<summary>
@@ -805,26 +786,23 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to SByte.
         '''</summary>
         Public Overrides Function ToSByte() As SByte
-            Dim value As UShort = _ushortValue
             ' Same byte sign-extension as Int16Box.ToSByte: 255 gives -1, and 384 gives -128.
-            Return CSByte((CInt(value) << 24) >> 24)
+            Return CSByte((CInt(_ushortValue) << 24) >> 24)
         End Function
 
         '''<summary>
         '''Returns the value of the current instance as an object.
         '''</summary>
         Public Overrides Function GetValue() As Object
-            Dim value As UShort = _ushortValue
-            Return value
+            Return _ushortValue
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
         Public Overrides Function ToInt16() As Short
-            Dim value As UShort = _ushortValue
             ' Reinterprets the 16 bits as signed: 65535 gives -1, and 32768 gives -32768.
-            Return CShort((CInt(value) << 16) >> 16)
+            Return CShort((CInt(_ushortValue) << 16) >> 16)
         End Function
 
         '''<summary>
@@ -886,8 +864,7 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as an object.
         '''</summary>
         Public Overrides Function GetValue() As Object
-            Dim value As Boolean = _boolValue
-            Return value
+            Return _boolValue
         End Function
 
         '''<summary>
@@ -944,26 +921,23 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as an object.
         '''</summary>
         Public Overrides Function GetValue() As Object
-            Dim value As Char = _charValue
-            Return value
+            Return _charValue
         End Function
 
         '''<summary>
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = ToInt32()
-            Return New Int32Value(value)
+            Return New Int32Value(ToInt32())
         End Function
 
         '''<summary>
         '''Explicit conversion method from type to Int16.
         '''</summary>
         Public Overrides Function ToInt16() As Short
-            Dim value As Char = _charValue
             ' Reinterprets the code unit as signed 16 bits: U+FFFF gives -1, and U+8000 gives
             ' -32768.
-            Return CShort((AscW(value) << 16) >> 16)
+            Return CShort((AscW(_charValue) << 16) >> 16)
         End Function
 
         '''<summary>
@@ -973,8 +947,7 @@ Partial Public Class NumericOps
         Public Overrides Sub SetValue(ByVal value As Object)
             ' Convert.ToChar accepts a Char, a one-character string or an integer from 0 to 65535.
             ' Longer strings and out-of-range numbers raise.
-            Dim converted As Char = Convert.ToChar(value)
-            _charValue = converted
+            _charValue = Convert.ToChar(value)
         End Sub
 
         '''<summary>
@@ -988,8 +961,7 @@ Partial Public Class NumericOps
         '''Returns a copy of the current instance.
         '''</summary>
         Public Overrides Function Clone() As IOperand
-            Dim value As Char = _charValue
-            Return New CharBox(value)
+            Return New CharBox(_charValue)
         End Function
 
         Public Sub New(ByVal value As Char)
@@ -1030,9 +1002,8 @@ Partial Public Class NumericOps
         '''Explicit conversion method from type to SByte.
         '''</summary>
         Public Overrides Function ToSByte() As SByte
-            Dim value As Byte = _byteValue
             ' Reinterprets the byte as signed: 255 gives -1, 128 gives -128, and 127 stays 127.
-            Return CSByte((CInt(value) << 24) >> 24)
+            Return CSByte((CInt(_byteValue) << 24) >> 24)
         End Function
 
         '''<summary>
@@ -1061,8 +1032,7 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as an object.
         '''</summary>
         Public Overrides Function GetValue() As Object
-            Dim value As Byte = _byteValue
-            Return value
+            Return _byteValue
         End Function
 
         '''<summary>
@@ -1076,8 +1046,7 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = ToInt32()
-            Return New Int32Value(value)
+            Return New Int32Value(ToInt32())
         End Function
 
         '''<summary>
@@ -1135,8 +1104,7 @@ Partial Public Class NumericOps
         '''Returns the value of the current instance as a 32-bit integer value.
         '''</summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Dim value As Integer = ToInt32()
-            Return New Int32Value(value)
+            Return New Int32Value(ToInt32())
         End Function
     End Class
 

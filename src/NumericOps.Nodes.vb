@@ -282,8 +282,7 @@ Partial Public Class NumericOps
         End Function
 
         Public Overrides Function Clone() As IOperand
-            Dim second As IOperand = _second
-            Return New PairNode(second, _first)
+            Return New PairNode(_second, _first)
         End Function
 
         Public Overrides Function GetValueType() As Type

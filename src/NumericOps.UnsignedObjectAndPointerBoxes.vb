@@ -25,11 +25,11 @@ Partial Public Class NumericOps
         End Function
 
         Public Overrides Function ToInt16() As Int16
-            Return CType(_sbyteValue, Int16)
+            Return _sbyteValue
         End Function
 
         Public Overrides Function ToSByte() As SByte
-            Return CType(_sbyteValue, SByte)
+            Return _sbyteValue
         End Function
 
         Public Sub New(value As SByte)
@@ -79,7 +79,7 @@ Partial Public Class NumericOps
         ''' The wrapper is the signed 32-bit kind, so the value goes through ToInt32 first.
         ''' </summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Return New Int32Value(Me.ToInt32())
+            Return New Int32Value(ToInt32())
         End Function
 
         Public Overrides Function GetValueType() As Type
@@ -151,7 +151,7 @@ Partial Public Class NumericOps
         ''' The wrapper is the signed 64-bit kind, so the value goes through ToInt64 first.
         ''' </summary>
         Public Overrides Function ToIntBox() As IConvertibleValue
-            Return New Int64Value(Me.ToInt64())
+            Return New Int64Value(ToInt64())
         End Function
 
         Public Overrides Function GetValueType() As Type
@@ -248,13 +248,12 @@ Partial Public Class NumericOps
             Else
                 resolved = UnboxPointer(value)
             End If
-            Dim address As IntPtr = resolved
             ' The inner width matches the process. With a 4-byte IntPtr the address becomes an
             ' Int32Value, and with an 8-byte one an Int64Value.
             If (IntPtr.Size = 4) Then
-                Return New Int32Value(address.ToInt32())
+                Return New Int32Value(resolved.ToInt32())
             End If
-            Return New Int64Value(address.ToInt64())
+            Return New Int64Value(resolved.ToInt64())
         End Function
 
         Public Overrides Function ToByte() As Byte

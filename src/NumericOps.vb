@@ -493,7 +493,7 @@ Partial Public Class NumericOps
         End Function
 
         Public Overrides Function GetNativePointer() As IntPtr
-            Return Me.ToNativeInt()
+            Return ToNativeInt()
         End Function
 
         ''' <summary>
