@@ -298,13 +298,7 @@ Partial Public Class NumericOps
         '''</summary>
         Public Shared Function DivideSingle(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
             Dim leftValue As Single = If(isUnsigned, left.AsUnsigned(), left).ToSingle()
-            Dim rightOperand As IOperand
-            If Not isUnsigned Then
-                rightOperand = right
-            Else
-                rightOperand = right.AsUnsigned()
-            End If
-            Dim rightValue As Single = rightOperand.ToSingle()
+            Dim rightValue As Single = If(isUnsigned, right.AsUnsigned(), right).ToSingle()
             ' A zero divisor raises no exception: 1 / 0 gives positive infinity, -1 / 0 negative
             ' infinity, and 0 / 0 gives NaN.
             Return New SingleBox(leftValue / rightValue)
@@ -443,20 +437,8 @@ Partial Public Class NumericOps
         '''Type-specific implementation of DIV for two values of the underlying type.
         '''</summary>
         Public Shared Function DivideDouble(ByVal left As IOperand, ByVal right As IOperand, ByVal isUnsigned As Boolean) As IOperand
-            Dim leftOperand As IOperand
-            If Not isUnsigned Then
-                leftOperand = left
-            Else
-                leftOperand = left.AsUnsigned()
-            End If
-            Dim leftValue As Double = leftOperand.ToDouble()
-            Dim rightOperand As IOperand
-            If Not isUnsigned Then
-                rightOperand = right
-            Else
-                rightOperand = right.AsUnsigned()
-            End If
-            Dim rightValue As Double = rightOperand.ToDouble()
+            Dim leftValue As Double = If(isUnsigned, left.AsUnsigned(), left).ToDouble()
+            Dim rightValue As Double = If(isUnsigned, right.AsUnsigned(), right).ToDouble()
             ' As in DivideSingle, a zero divisor yields infinity or NaN rather than an exception.
             Return New DoubleBox(leftValue / rightValue)
         End Function
